@@ -207,10 +207,11 @@ Public Class EDCClass
             Dim EDCThread As New Thread(AddressOf GetWebInfo)
             EDCThread.Start()
 
-            ' Wait until the thread has started.
-            While EDCThread.ThreadState <> Threading.ThreadState.Running
+            ' Wait until the thread has started. A worker that has already finished counts as
+            ' started, so this loop cannot miss it.
+            While EDCThread.ThreadState = Threading.ThreadState.Unstarted
                 ' DoEvents keeps the form responsive while this call blocks until the worker
-                ' leaves the Running state.
+                ' leaves the Unstarted state.
                 Application.DoEvents()
             End While
             TStateS1 = EDCThread.ThreadState.ToString
@@ -261,8 +262,8 @@ Public Class EDCClass
             End Try
             FileCharCount = TFileData.Length
             ' The check is strictly greater, so a download of exactly MinSize characters is
-            ' rejected. A failed download leaves an empty string, so with a MinSize of zero or
-            ' more it also ends here with a count of 0.
+            ' rejected. A failed download leaves an empty string, a count of 0 and the error text
+            ' of its catch, which the minimum-size message does not replace.
             If FileCharCount > _MinSize Then
                 Try
                     FileData = TFileData
@@ -292,7 +293,7 @@ Public Class EDCClass
                 Catch TError
                     _ErrorMsg = TError.ToString
                 End Try
-            Else
+            ElseIf _ErrorMsg = "" Then
                 _ErrorMsg = "Download size (" & FileCharCount.ToString & ") below minimum size."
             End If
         Else
@@ -312,17 +313,18 @@ Public Class EDCClass
             Dim TUrl As String = _WebRef & "?" & TQuery.ToString
             Dim client As WebClient = New WebClient
 
-            Request = System.Net.WebRequest.Create(TUrl)
-            HttpReq = CType(Request, HttpWebRequest)
-            HttpReq.PreAuthenticate = True
-            ' This is the Azure API Management subscription header. A 401 reply is reported below
-            ' as a key problem.
-            HttpReq.Headers.Add("Ocp-Apim-Subscription-Key", SubKey)
-            ' Assumed true until the request fails. Only the catch and the data checks below clear
+            ' Assumed true until the request fails. Only the catches and the data checks below clear
             ' it.
             SuccessFlag = True
             Dim myData As String = ""
             Try
+                ' An empty or malformed WebRef fails here, inside the Try.
+                Request = System.Net.WebRequest.Create(TUrl)
+                HttpReq = CType(Request, HttpWebRequest)
+                HttpReq.PreAuthenticate = True
+                ' This is the Azure API Management subscription header. A 401 reply is reported below
+                ' as a key problem.
+                HttpReq.Headers.Add("Ocp-Apim-Subscription-Key", SubKey)
                 Dim httpResponse As WebResponse = Request.GetResponse()
                 Dim stream As Stream = httpResponse.GetResponseStream()
                 Dim reader As New StreamReader(stream, System.Text.Encoding.Default)
@@ -416,6 +418,7 @@ Public Class EDCClass
 
                     Catch TError
                         _ErrorMsg = TError.ToString
+                        SuccessFlag = False
                     End Try
 
                 ElseIf TSource.Length = 0 Then
@@ -550,7 +553,8 @@ Public Class EDCClass
                 If Mid(c, 1, 1) = "{" Then
                     BraEPos = c.IndexOf("},")
                     BraXEPos = c.IndexOf("}]")
-                    If BraXEPos < BraEPos Then
+                    ' With no "}," after the last object, its "}]" ends it.
+                    If BraEPos < 0 Or BraXEPos < BraEPos Then
                         BraEPos = BraXEPos
                         Terminate = True
                     End If

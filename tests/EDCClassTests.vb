@@ -14,14 +14,26 @@ Public Class EDCClassTests
     End Sub
 
     <Fact>
-    Public Sub FailedPlainDownloadLeavesMinimumSizeErrorAndRetriesAfterUpdMin()
+    Public Sub FailedPlainDownloadKeepsItsErrorAndRetriesAfterUpdMin()
         DeleteEverywhere("closed.txt")
         Dim Job As New EDCClass("Plain", "http://127.0.0.1:" & ClosedPort() & "/closed.txt", 15, False, False, "closed.txt", "", 0, Date.Now, "", "")
         Dim Before As Date = Date.Now
         Run(Job)
-        Assert.Equal("Download size (0) below minimum size.", Job.ErrorMsg)
+        Assert.StartsWith("System.Net.WebException", Job.ErrorMsg)
         Assert.False(File.Exists(Path.Combine(Application.StartupPath, "closed.txt")))
         Assert.InRange(Job.NextTry, Before.AddMinutes(15), Date.Now.AddMinutes(15))
+
+        ' Execute returns even when the worker, failing at once, is done before Execute first
+        ' looks at it. That happens about once in a few thousand attempts.
+        Job.WebRef = ""
+        Dim Attempts As New Threading.Thread(Sub()
+                                                 For Attempt As Integer = 1 To 20000
+                                                     Job.Execute()
+                                                 Next
+                                             End Sub)
+        Attempts.IsBackground = True
+        Attempts.Start()
+        Assert.True(Attempts.Join(TimeSpan.FromSeconds(60)))
     End Sub
 
     <Fact>
@@ -73,11 +85,23 @@ Public Class EDCClassTests
     End Sub
 
     <Fact>
-    Public Sub DataJobReportsWrongKeyMissingAndShortData()
+    Public Sub DataJobReportsWrongKeyBadWebRefUnwrittenFileMissingAndShortData()
         WriteRows(24)
         Dim Job As EDCClass = DataJob("Prices", "wrong-key", "")
         Run(Job)
         Assert.EndsWith("Verify Subscription Key", Job.ErrorMsg)
+
+        Job = DataJob("Prices", Key, "")
+        Job.WebRef = ""
+        Run(Job)
+        Assert.StartsWith("Invalid URI", Job.ErrorMsg)
+
+        ' A folder in the way of the dated file.
+        Directory.CreateDirectory(Path.Combine(Application.StartupPath, Tomorrow.ToString("yyyyMMdd") & "-blocked.csv"))
+        Job = DataJob("Prices", Key, "-blocked.csv")
+        Run(Job)
+        Assert.NotEqual("", Job.ErrorMsg)
+        Assert.Equal("", Job.SuccessFName)
 
         WriteRows(0)
         Job = DataJob("Prices", Key, "")

@@ -27,7 +27,7 @@ Public Class MainFormTests
             End With
             Assert.Equal(New String() {"Served", Form.Jobs(0).LastAttempt.ToString, Form.Jobs(0).LastSuccess.ToString, Date.Today.AddDays(1).AddMinutes(1).ToString, StandIn.Url & "served.txt", ""},
                          Rows(0).SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(Cell) Cell.Text))
-            Assert.Equal(New String() {"Closed", "", "Download size (0) below minimum size."},
+            Assert.Equal(New String() {"Closed", "", Form.Jobs(1).ErrorMsg},
                          Rows(1).SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(Cell) Cell.Text).Where(Function(Text, Column) Column = 0 Or Column = 2 Or Column = 5))
             Assert.Equal("0123456789", File.ReadAllText(Path.Combine(Application.StartupPath, "form.txt")))
         End Using
