@@ -342,7 +342,7 @@ Public Class EDCClass
             End Try
             If SuccessFlag Then
                 Dim ErrorStr As String = ""
-                Dim TSource(10, -1) As String
+                Dim TSource(arrayWidth, -1) As String
 
                 ConvertToArray(myData, TSource)
                 ' *** Check if array was created and that the field count looks OK.
@@ -580,7 +580,7 @@ Public Class EDCClass
                     Else
                         RowMax = RowMax + 1
                     End If
-                    ReDim Preserve array(10, RowMax)
+                    ReDim Preserve array(arrayWidth, RowMax)
                     array(0, array.GetUpperBound(1) - 1) = e
                 Else
                     c = ""
