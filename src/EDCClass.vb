@@ -203,7 +203,6 @@ Public Class EDCClass
             ' Set before the thread starts, so a call re-entered through DoEvents cannot start a
             ' second download.
             _Running = True
-            Dim TStateS, TStateS1, TstateF, WRef As String
             Dim EDCThread As New Thread(AddressOf GetWebInfo)
             EDCThread.Start()
 
@@ -214,23 +213,17 @@ Public Class EDCClass
                 ' leaves the Unstarted state.
                 Application.DoEvents()
             End While
-            TStateS1 = EDCThread.ThreadState.ToString
 
             ' Wait until the thread has terminated. 
             While EDCThread.ThreadState = Threading.ThreadState.Running
                 Application.DoEvents()
             End While
-
-            TStateS = EDCThread.ThreadState.ToString
-            TstateF = TStateS
-            WRef = _WebRef
         End If
     End Sub
 
     Private Sub GetWebInfo()
         Dim FilePath, FileName, FileData As String
         Dim FileCharCount As Integer
-        Dim OutStream As StreamWriter
         Dim SuccessFlag As Boolean
         Dim TFileData As String
         Dim FErrorTxt As Exception
@@ -311,7 +304,6 @@ Public Class EDCClass
             ' ToString on the parsed collection URL-encodes each value before it is sent.
             Dim TQuery As System.Collections.Specialized.NameValueCollection = HttpUtility.ParseQueryString(TStr)
             Dim TUrl As String = _WebRef & "?" & TQuery.ToString
-            Dim client As WebClient = New WebClient
 
             ' Assumed true until the request fails. Only the catches and the data checks below clear
             ' it.
@@ -341,7 +333,6 @@ Public Class EDCClass
                 SuccessFlag = False
             End Try
             If SuccessFlag Then
-                Dim ErrorStr As String = ""
                 Dim TSource(arrayWidth, -1) As String
 
                 ConvertToArray(myData, TSource)
@@ -353,7 +344,6 @@ Public Class EDCClass
                     FileData2(5, 1) = "End of Day Ahead Energy Price Data"
                     FileData2(7, 1) = "Start of Day Ahead LMP Data"
                     FileData2(16, 1) = TDate
-                    Dim tempsr As New StringReader(ErrorStr)
                     Dim row, col As Short
                     Dim tcol As Integer
                     For row = 1 To 24
