@@ -229,7 +229,7 @@ Public Class EDCClass
         Dim FErrorTxt As Exception
         Dim TError As Exception
         Dim FileData2(16, 80) As String
-        Dim DayStr As String
+        Dim Comma As String
         Dim Request As WebRequest
         Dim HttpReq As HttpWebRequest
 
@@ -367,22 +367,22 @@ Public Class EDCClass
                     Next
 
                     FileData = ""
-                    DayStr = ""
-                    Dim QtrStr As String = ""
+                    Comma = ""
+                    Dim Commas As String = ""
                     For row = 1 To 16
-                        QtrStr = ""
-                        DayStr = ""
+                        Commas = ""
+                        Comma = ""
                         ' Commas build up across empty cells and are written only before the next
                         ' filled cell. So a value in column n follows n-1 commas, and trailing
                         ' empty cells add nothing. A row with no cells becomes a blank line, so
                         ' there are always 16 lines.
                         For col = 1 To 80
                             If FileData2(row, col) IsNot Nothing Then
-                                FileData = FileData & QtrStr & FileData2(row, col)
-                                QtrStr = ""
+                                FileData = FileData & Commas & FileData2(row, col)
+                                Commas = ""
                             End If
-                            DayStr = ","
-                            QtrStr = QtrStr & DayStr
+                            Comma = ","
+                            Commas = Commas & Comma
                         Next
                         FileData = FileData & vbNewLine
                     Next
